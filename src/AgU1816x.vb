@@ -180,6 +180,11 @@ Public Class AgU1816x
                     ' Discards any input reports already queued, so the first read returns the
                     ' reply to the first command sent.
                     MyHid.FlushQueue(hidHandle)
+                Else
+                    ' The unit is there but cannot be opened for reading and writing, for example
+                    ' because another process holds it, so it is not connected.
+                    myDeviceDetected = False
+                    Throw New Exception("Failed to connect to device.")
                 End If
 
             End If

@@ -6,7 +6,8 @@
  * libsetupapi.dll.so are links to it), so one state serves every handle.
  *
  * The attached devices come from U1816X_STUB_DEVICES, entries "VID:PID:PRODUCT:SERIAL" (VID and
- * PID in hex) separated by ';'. A handle opened with read or write access is one end of a
+ * PID in hex) separated by ';'. An entry ending in ":held" is a unit that another process holds:
+ * it opens with zero access but refuses read and write access. A handle opened with read or write access is one end of a
  * SOCK_SEQPACKET socket pair; a thread on the other end answers each 65-byte output report
  * (report ID 0, a text command from byte 1) with one 65-byte input report.
  */
@@ -44,6 +45,7 @@ struct device {
     int rfpath[3];                 /* per switch 1-2; 0 = all paths open */
     unsigned long closings[3][7];  /* per switch 1-2 and path 1-6 */
     int cyclestat;
+    int held;
 };
 
 static struct device devices[MAX_DEVICES];
@@ -61,8 +63,10 @@ __attribute__((constructor)) static void load_devices(void)
     list = strdup(env);
     for (entry = strtok_r(list, ";", &save); entry && ndevices < MAX_DEVICES; entry = strtok_r(NULL, ";", &save)) {
         struct device *d = &devices[ndevices];
-        if (sscanf(entry, "%x:%x:%63[^:]:%63s", &d->vid, &d->pid, d->product, d->serial) != 4)
+        char flag[8] = "";
+        if (sscanf(entry, "%x:%x:%63[^:]:%63[^:]:%7s", &d->vid, &d->pid, d->product, d->serial, flag) < 4)
             continue;
+        d->held = !strcmp(flag, "held");
         snprintf(d->path, sizeof d->path, "\\\\?\\hid#vid_%04x&pid_%04x#%d#{4d1e55b2-f16f-11cf-88cb-001111000030}",
                  d->vid, d->pid, ndevices);
         ndevices++;
@@ -167,7 +171,7 @@ intptr_t CreateFile(const char *name, uint32_t access, uint32_t share, void *sec
     for (i = 0; name && i < ndevices; i++)
         if (!strcmp(name, devices[i].path))
             break;
-    if (!name || i == ndevices)
+    if (!name || i == ndevices || (devices[i].held && (access & (GENERIC_READ | GENERIC_WRITE))))
         return -1;
     if (!(access & (GENERIC_READ | GENERIC_WRITE)))
         fd = open("/dev/null", O_RDWR | O_CLOEXEC);

@@ -19,7 +19,7 @@ Public Class AgU1816xTests
 
     <Fact>
     Public Sub InstrumentListKeepsOnlyListedUnitsOfBothVendors()
-        Assert.Equal(New String() {"U1816A,TEST0001", "U1816C,TEST0002"}, unit.InstrumentList())
+        Assert.Equal(New String() {"U1816A,TEST0001", "U1816C,TEST0002", "U1816C,HELD0006"}, unit.InstrumentList())
     End Sub
 
     <Fact>
@@ -30,6 +30,9 @@ Public Class AgU1816xTests
         Assert.Equal("Device not found.", Assert.Throws(Of Exception)(Sub() unit.Initialize("U1816A", "TEST0009")).Message)
         Assert.Equal("Device not found.", Assert.Throws(Of Exception)(Sub() unit.Initialize("U1816A", "TEST0002")).Message)
         Assert.Equal("Device not found.", Assert.Throws(Of Exception)(Sub() unit.Initialize("U1816A", "TEST000")).Message)
+
+        Assert.Equal("Failed to connect to device.", Assert.Throws(Of Exception)(Sub() unit.Initialize("U1816C", "HELD0006")).Message)
+        Assert.Equal(NotConnected, Assert.Throws(Of Exception)(Sub() unit.SerialNumber()).Message)
     End Sub
 
     <Fact>
