@@ -128,12 +128,15 @@ Public Class AgU1816x
                             ctr = ctr + 1
                         End If
                         hidHandle.Close()
+                    Else
+                        hidHandle.Close()
                     End If
                 Else
                     hidHandle.Close()
                 End If
             End If
         Next i
+        Marshal.FreeHGlobal(pBuffer)
 
         ' Closes any stream left from an earlier connection and clears myDeviceDetected before the
         ' new connection is chosen.
@@ -307,12 +310,15 @@ Public Class AgU1816x
 
                         hidHandle.Close()
                         ctr = ctr + 1
+                    Else
+                        hidHandle.Close()
                     End If
                 Else
                     hidHandle.Close()
                 End If
             End If
         Next DUT_ListCount
+        Marshal.FreeHGlobal(pBuffer)
         Return VIDPIDsn
     End Function
     Public Function InstrumentModel() As String
@@ -384,6 +390,8 @@ Public Class AgU1816x
             Return StatusEnum.SYNTAX_ERROR
         ElseIf (String.Equals(Data_Array, "")) Then
             Return StatusEnum.DISCONNECTED
+        Else
+            Return StatusEnum.HARDWARE_ERROR
         End If
     End Function
     Public Function GetRFPath(ByVal SwitchNo As Integer, ByRef PathNo As Integer) As StatusEnum
@@ -446,6 +454,8 @@ Public Class AgU1816x
             Return StatusEnum.SYNTAX_ERROR
         ElseIf (String.Equals(Data_Array, "")) Then
             Return StatusEnum.DISCONNECTED
+        Else
+            Return StatusEnum.HARDWARE_ERROR
         End If
     End Function
     Public Function GetRFPath2(ByRef SW1Path As Integer, ByRef SW2Path As Integer) As StatusEnum
@@ -538,6 +548,8 @@ Public Class AgU1816x
             Return StatusEnum.SYNTAX_ERROR
         ElseIf (String.Equals(Data_Array, "")) Then
             Return StatusEnum.DISCONNECTED
+        Else
+            Return StatusEnum.HARDWARE_ERROR
         End If
     End Function
     Public Function CyclingControlState(ByVal state As Boolean) As StatusEnum
@@ -567,6 +579,8 @@ Public Class AgU1816x
             Return StatusEnum.SYNTAX_ERROR
         ElseIf (String.Equals(Data_Array, "")) Then
             Return StatusEnum.DISCONNECTED
+        Else
+            Return StatusEnum.HARDWARE_ERROR
         End If
     End Function
     Public Function GetCyclingControlState() As Boolean
@@ -609,6 +623,8 @@ Public Class AgU1816x
             Return StatusEnum.SYNTAX_ERROR
         ElseIf (String.Equals(Data_Array, "")) Then
             Return StatusEnum.DISCONNECTED
+        Else
+            Return StatusEnum.HARDWARE_ERROR
         End If
     End Function
 
