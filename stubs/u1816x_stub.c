@@ -7,9 +7,10 @@
  *
  * The attached devices come from U1816X_STUB_DEVICES, entries "VID:PID:PRODUCT:SERIAL" (VID and
  * PID in hex) separated by ';'. An entry ending in ":held" is a unit that another process holds:
- * it opens with zero access but refuses read and write access. A handle opened with read or write access is one end of a
- * SOCK_SEQPACKET socket pair; a thread on the other end answers each 65-byte output report
- * (report ID 0, a text command from byte 1) with one 65-byte input report.
+ * it opens with zero access but refuses read and write access. A handle opened with read or
+ * write access is one end of a SOCK_SEQPACKET socket pair; a thread on the other end answers
+ * each 65-byte output report (report ID 0, a text command from byte 1) with one 65-byte input
+ * report.
  */
 #include <fcntl.h>
 #include <pthread.h>
