@@ -97,11 +97,10 @@ Public Class AgU1816x
         For i As Integer = 0 To devicepath.Length - 1 Step 1
             ' Zero access rights are enough for the attribute and string queries. This lets a
             ' device be examined even when another process has it open for reading or writing.
-            hidHandle = FileIO.CreateFile(devicepath(i), CType(0, UInt32), FileIO.FileShareWrite Or FileIO.FileShareRead, IntPtr.Zero, FileIO.OpenExisting, 0, 0)
+            hidHandle = FileIO.CreateFile(devicepath(i), 0, FileIO.FileShareWrite Or FileIO.FileShareRead, IntPtr.Zero, FileIO.OpenExisting, 0, 0)
             If Not (hidHandle.IsInvalid) Then
                 MyHid.DeviceAttributes.Size = Marshal.SizeOf(MyHid.DeviceAttributes)
-                Dim returnValue As Boolean = Hid.HidD_GetAttributes(hidHandle, MyHid.DeviceAttributes)
-                If (returnValue) Then
+                If Hid.HidD_GetAttributes(hidHandle, MyHid.DeviceAttributes) Then
                     ' Either vendor ID is accepted, together with the one product ID.
                     If ((MyHid.DeviceAttributes.VendorID = Setup.VID_OLD) Or (MyHid.DeviceAttributes.VendorID = Setup.VID_NEW)) And (MyHid.DeviceAttributes.ProductID = Setup.PID) Then
                         hidModel = ""
@@ -123,8 +122,7 @@ Public Class AgU1816x
                             ' index n and the device path at DUT_list_DevicePathName(n) belong to
                             ' the same unit.
                             Setup.DUT_list_DevicePathName(ctr) = myDevicePathName
-                            entryString = hidSerialNo
-                            VIDPIDsn.Add(entryString)
+                            VIDPIDsn.Add(hidSerialNo)
                             ctr = ctr + 1
                         End If
                         hidHandle.Close()
@@ -154,7 +152,7 @@ Public Class AgU1816x
                 ' are equal. The first matching unit in enumeration order is the one connected.
                 If ((InStr(entryString, SerialNo) > 0) And (entryString.Length = SerialNo.Length)) Then
                     myDevicePathName = Setup.DUT_list_DevicePathName(DUT_ListCount)
-                    hidHandle = FileIO.CreateFile(myDevicePathName, CType(0, UInt32), FileIO.FileShareWrite Or FileIO.FileShareRead, IntPtr.Zero, FileIO.OpenExisting, 0, 0)
+                    hidHandle = FileIO.CreateFile(myDevicePathName, 0, FileIO.FileShareWrite Or FileIO.FileShareRead, IntPtr.Zero, FileIO.OpenExisting, 0, 0)
                     myDeviceDetected = True
                     Exit For
                 End If
@@ -270,7 +268,6 @@ Public Class AgU1816x
         Dim hidGuid As New Guid
         Dim VIDPIDsn As List(Of String)
         Dim DUT_ListCount As Integer
-        Dim ctr As Integer = 0
         Dim hidModel As String
         Dim hidSerialNo As String
         Dim pBuffer As IntPtr = Marshal.AllocHGlobal(126)
@@ -284,11 +281,10 @@ Public Class AgU1816x
 
         'Trying to open each device in the array of devices that match the HID GUID.
         For DUT_ListCount = 0 To devicepath.Length - 1 Step 1
-            hidHandle = FileIO.CreateFile(devicepath(DUT_ListCount), CType(0, UInt32), FileIO.FileShareWrite Or FileIO.FileShareRead, IntPtr.Zero, FileIO.OpenExisting, 0, 0)
+            hidHandle = FileIO.CreateFile(devicepath(DUT_ListCount), 0, FileIO.FileShareWrite Or FileIO.FileShareRead, IntPtr.Zero, FileIO.OpenExisting, 0, 0)
             If Not (hidHandle.IsInvalid) Then
                 MyHid.DeviceAttributes.Size = Marshal.SizeOf(MyHid.DeviceAttributes)
-                Dim returnValue As Boolean = Hid.HidD_GetAttributes(hidHandle, MyHid.DeviceAttributes)
-                If (returnValue) Then
+                If Hid.HidD_GetAttributes(hidHandle, MyHid.DeviceAttributes) Then
                     If ((MyHid.DeviceAttributes.VendorID = Setup.VID_OLD) Or (MyHid.DeviceAttributes.VendorID = Setup.VID_NEW)) And (MyHid.DeviceAttributes.ProductID = Setup.PID) Then
                         hidModel = ""
                         hidSerialNo = ""
@@ -304,12 +300,10 @@ Public Class AgU1816x
                         ' Only the listed product strings are reported. Each entry has the form
                         ' "model,serial".
                         If (hidModel = "U1816A") Or (hidModel = "U1816C") Or (hidModel = "U1816E") Or (hidModel = "U1816F") Or (hidModel = "U1816CS40") Then
-                            Dim entryString As String = hidModel + "," + hidSerialNo
-                            VIDPIDsn.Add(entryString)
+                            VIDPIDsn.Add(hidModel + "," + hidSerialNo)
                         End If
 
                         hidHandle.Close()
-                        ctr = ctr + 1
                     Else
                         hidHandle.Close()
                     End If
@@ -481,10 +475,9 @@ Public Class AgU1816x
             Return StatusEnum.DISCONNECTED
         End If
 
-        Dim parts() As String = Nothing
         ' The reply holds two comma-separated paths. For example, "3,5" gives SW1Path = 3 and
         ' SW2Path = 5. A reply with no comma throws IndexOutOfRangeException at parts(1).
-        parts = Split(Data_Array, ",")
+        Dim parts() As String = Split(Data_Array, ",")
         SW1Path = CInt(parts(0))
         SW2Path = CInt(parts(1))
 

@@ -12,18 +12,12 @@ Module Setup
     Public DecCheckErr As Integer
 
     Function Hex2Dec(ByVal InputHex As String) As Long
-        Dim HexString As String
-        Dim Dec As Long
-        HexString = HexCheck(InputHex)
         ' HexCheck silently drops non-hex characters, so "0x1F" parses as "01F", giving 31.
         ' Long.Parse throws if no digits remain or the value overflows.
-        Dec = Long.Parse(HexString, System.Globalization.NumberStyles.AllowHexSpecifier)
-        Return Dec
+        Return Long.Parse(HexCheck(InputHex), System.Globalization.NumberStyles.AllowHexSpecifier)
     End Function
 
     Function HexCheck(ByVal InputHex As String) As String
-        Dim CheckValue As String
-        Dim Hex As String
         Dim i As Integer
         Dim CheckString As String
         Dim Temp As String
@@ -45,14 +39,10 @@ Module Setup
                 End If
             End If
         Next
-        CheckValue = Trim(Temp)
-        Hex = CheckValue
-        Return Hex
+        Return Trim(Temp)
     End Function
 
     Function DecCheck(ByVal InputDec As String) As String
-        Dim CheckValue As String
-        Dim Dec As String
         Dim i As Integer
         Dim CheckString As String
         Dim Temp As String
@@ -67,9 +57,7 @@ Module Setup
                 DecCheckErr = DecCheckErr + 1
             End If
         Next
-        CheckValue = Trim(Temp)
-        Dec = CheckValue
-        Return Dec
+        Return Trim(Temp)
     End Function
 
     Sub CloseApp(ByVal strApplicationTitle As String)
