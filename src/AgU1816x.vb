@@ -317,7 +317,6 @@ Public Class AgU1816x
     End Function
     Public Function InstrumentModel() As String
         If (myDeviceDetected = False) Then
-            ' The reply is returned as read, with its trailing zero padding not removed.
             Throw New Exception("A connection to the instrument has not been established.")
         End If
 
@@ -325,6 +324,7 @@ Public Class AgU1816x
         Wait_ms(1)
         OnRead()
 
+        ' The reply is returned as read, with its trailing zero padding not removed.
         Return Data_Array
 
     End Function
